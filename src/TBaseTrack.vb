@@ -356,8 +356,22 @@ Public MustInherit Class TBaseTrack
         brushBorder.Dispose()
         pen.Dispose()
     End Sub
+    ''' <summary>
+    ''' Places each block in _BlockArea at the present TimeLeft and zoom and draws the ones in view. A
+    ''' block of zero length is a 16 px mark at its time, the hit area GetBlockAtPoint gives it.
+    ''' </summary>
     Public Overridable Sub PaintBlocks(g As Graphics)
-
+        For Each B As TBaseBlock In Blocks()
+            Dim x As Integer = Core.TimeToPixel(B.StartTime - Core.TimeLeft)
+            B.DrawingRectangle = New Rectangle(x, _BlockArea.Y, Core.TimeToPixel(B.LengthTime), _BlockArea.Height)
+            Dim rc As Rectangle = B.DrawingRectangle
+            If rc.Width = 0 Then rc = New Rectangle(x - 8, rc.Y, 16, 16)
+            If rc.Right < 0 Or rc.Left > _BlockArea.Right Then Continue For
+            g.FillRectangle(If(B.Selected, brush_blk_bg_sel, brush_blk_bg), rc)
+            If BlockBackGroundImage IsNot Nothing Then g.DrawImage(BlockBackGroundImage, rc)
+            g.DrawRectangle(If(B.Selected, pen_blk_border_sel, pen_blk_border), rc)
+            If B.Selected Then lstSelectedVisibleBlocks.Add(B)
+        Next
     End Sub
     Public Overridable Sub OnMouseEnter(sender As Object, e As EventArgs)
 
@@ -543,7 +557,7 @@ Public MustInherit Class TBaseTrack
         For Each Track In _Tracks
             ' Children and blocks are always cloned with False, whatever UniqueClone is.
             Dim nT = CType(Track.Clone(False), TBaseTrack)
-            nT.ParentTrack = Me
+            nT.ParentTrack = b
             b._Tracks.Add(nT)
 
         Next
@@ -551,7 +565,7 @@ Public MustInherit Class TBaseTrack
 
         For Each Block In _Blocks
             Dim n = CType(Block.Clone(False), TBaseBlock)
-            n.ParentTrack = Me
+            n.ParentTrack = b
             b._Blocks.Add(n)
         Next
 

@@ -62,6 +62,9 @@ Public Class TimeLineControl
         InitializeComponent()
 
         ' Fügen Sie Initialisierungen nach dem InitializeComponent()-Aufruf hinzu.
+        ' The shared state is set before any panel paints or takes the mouse.
+        Core.BlockPictureBox = pBlock
+        Core.TimeLine = Me
 
     End Sub
 
@@ -424,6 +427,8 @@ Public Class TimeLineControl
         RaiseEvent OnRuler_MouseDown(sender, e)
     End Sub
     Private Sub picRuler_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pRuler.MouseMove
+        _CursorTime = Core.PixelToTime(e.X) + Core.TimeLeft
+        RefreshTimeLine(TimeLineViewTypes.RulerView)
         RaiseEvent OnRuler_MouseMove(sender, e)
     End Sub
     Private Sub picRuler_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pRuler.MouseUp
@@ -688,6 +693,7 @@ Public Class TimeLineControl
             Track.OnMouseDown(sender, e)
         End If
         RaiseEvent OnTrackView_MouseDown(sender, e)
+        If Track Is Nothing = False Then CheckTrackDrag(Track, e)
 
     End Sub
     ''' <summary>
@@ -744,14 +750,17 @@ Public Class TimeLineControl
 
     ''' <summary>
     ''' Unlike the ruler and block views, DragEnter and DragOver pass e on unchanged, so X and Y
-    ''' here are screen coordinates.
+    ''' here are screen coordinates. The drop effect is set first, so the program's handler may
+    ''' still change it.
     ''' </summary>
     Private Sub picTrack_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles pTrack.DragEnter
         If Sequence Is Nothing Then Exit Sub
+        CheckAllowDrop(sender, e)
         RaiseEvent OnTrackView_DragEnter(sender, e)
     End Sub
     Private Sub picTrack_DragOver(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles pTrack.DragOver
         If Sequence Is Nothing Then Exit Sub
+        CheckAllowDrop(sender, e)
         RaiseEvent OnTrackView_DragOver(sender, e)
     End Sub
     Private Sub picTrack_DragLeave(sender As Object, ByVal e As System.EventArgs) Handles pTrack.DragLeave
@@ -760,6 +769,7 @@ Public Class TimeLineControl
     End Sub
     Private Sub picTrack_DragDrop(sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles pTrack.DragDrop
         If Sequence Is Nothing Then Exit Sub
+        DropTrack(sender, e)
 
         Dim newP As Point = pTrack.PointToClient(New Point(e.X, e.Y))
         Dim de As New DragEventArgs(e.Data, e.KeyState, newP.X, newP.Y, e.AllowedEffect, e.Effect)
@@ -806,12 +816,10 @@ Public Class TimeLineControl
             Exit Sub
         End If
 
-        If DestTrack.IsContainer = True Then
-            If CheckRecursion(DestTrack, TrackToDrop) = True Then
-                e.Effect = DragDropEffects.None
-            Else
-                e.Effect = DragDropEffects.Move
-            End If
+        If CheckRecursion(DestTrack, TrackToDrop) = True Then
+            e.Effect = DragDropEffects.None
+        ElseIf DestTrack.IsContainer = True Then
+            e.Effect = DragDropEffects.Move
         Else
             e.Effect = DragDropEffects.Scroll
         End If
@@ -851,17 +859,23 @@ Public Class TimeLineControl
         End If
 
         If e.Effect = DragDropEffects.Scroll Then
-            ' The upper half of the destination row inserts before it; the lower half inserts
-            ' after it.
+            ' The moved track takes the destination's parent. The upper half of the destination row
+            ' inserts before it; the lower half inserts after it.
+            TrackToDrop.ParentTrack = DestTrack.ParentTrack
+            TrackToDrop.ParentTrackGUID = If(DestTrack.ParentTrack Is Nothing, Guid.Empty, DestTrack.ParentTrack.GUID)
             If pbc.Y <= DestTrack.DrawingRectangle.Top + DestTrack.DrawingRectangle.Height / 2 Then
                 If DestTrack.ParentTrack Is Nothing = False Then
                     Dim ibt As Integer = DestTrack.ParentTrack.ChildTracks.IndexOf(DestTrack)
                     DestTrack.ParentTrack.ChildTracks.Insert(ibt, TrackToDrop)
+                Else
+                    Tracks.Insert(Tracks.IndexOf(DestTrack), TrackToDrop)
                 End If
             Else
                 If DestTrack.ParentTrack Is Nothing = False Then
                     Dim iat As Integer = DestTrack.ParentTrack.ChildTracks.IndexOf(DestTrack)
                     DestTrack.ParentTrack.ChildTracks.Insert(iat + 1, TrackToDrop)
+                Else
+                    Tracks.Insert(Tracks.IndexOf(DestTrack) + 1, TrackToDrop)
                 End If
             End If
         Else
@@ -1143,6 +1157,8 @@ Public Class TimeLineControl
         RaiseEvent OnBlockView_MouseDown(sender, e)
     End Sub
     Private Sub picBlock_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles pBlock.MouseMove
+        _CursorTime = Core.PixelToTime(e.X) + Core.TimeLeft
+        RefreshTimeLine(TimeLineViewTypes.RulerView)
         Dim aBlock As TBaseBlock = GetBlockAtPoint(e.Location)
         If aBlock Is Nothing = False Then
             aBlock.OnMouseMove(sender, e)
@@ -1283,7 +1299,7 @@ Public Class TimeLineControl
             Dim DieseZeitDiff As Double = DieseZeitBreit - neueZeitBreit
             ' Below 1 s, the width is held at 1 s and TimeLeft is not shifted.
             If AllTime < 1 Then AllTime = 1 : DieseZeitDiff = 0 : DieseZeitBreit = AllTime
-            If AllTime > 86400 Then AllTime = 86400
+            If AllTime > 86400 Then AllTime = 86400 : DieseZeitBreit = AllTime : DieseZeitDiff = DieseZeitBreit - neueZeitBreit
             Dim DieseZeitDifferneze As Single = 1.0F / pBlock.Width * e.X
 
             Dim DieseZeitDiffAdd As Double = DieseZeitDiff * DieseZeitDifferneze

@@ -1,0 +1,17 @@
+''' <summary>
+''' A panel that the timeline paints itself, double-buffered and repainted when resized. It takes
+''' the focus when the pointer enters it, so that the wheel reaches it.
+''' </summary>
+Public Class ctlDrawingPanel
+    Inherits Panel
+
+    Public Sub New()
+        SetStyle(ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or
+                 ControlStyles.ResizeRedraw Or ControlStyles.Selectable, True)
+    End Sub
+
+    Protected Overrides Sub OnMouseEnter(e As EventArgs)
+        MyBase.OnMouseEnter(e)
+        Focus()
+    End Sub
+End Class
