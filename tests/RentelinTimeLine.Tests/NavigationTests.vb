@@ -97,12 +97,13 @@ Public Class NavigationTests
                 t.Height = 100
             Next
             h.PaintAll()
+            h.TL.VScrollBar1.Value = 20
             h.TL.SelectionFrame_SetPoint1(New Point(100, 150))
             h.TL.VScrollBar1.Value = 50
             h.TL.LeftTime = 10
             h.TL.SelectionFrame_SetPoint2(New Point(300, 200))
             Dim Frame = CType(GetType(TimeLineControl).GetField("_SelectionFrame", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(h.TL), Rectangle)
-            Assert.Equal(100, Frame.Top)
+            Assert.Equal(120, Frame.Top)
             Assert.Equal(200, Frame.Bottom)
             Assert.Equal(100 - h.TL.TimeToPixel(10), Frame.Left)
         End Using
@@ -120,8 +121,9 @@ Public Class NavigationTests
         Using h As New Host
             Dim BeatColor = Color.FromArgb(0, 66, 80)
             Dim y As Integer = h.TL.pBlock.Height - 5
-            h.Seq.BeatLine_Visible = True
             h.Seq.BeatLine_StartTimeOffset = 1
+            Assert.NotEqual(BeatColor.ToArgb, Pixel(h, h.TL.pBlock, h.TL.TimeToPixel(2), y).ToArgb)
+            h.Seq.BeatLine_Visible = True
             Assert.Equal(BeatColor.ToArgb, Pixel(h, h.TL.pBlock, h.TL.TimeToPixel(2), y).ToArgb)
             Assert.NotEqual(BeatColor.ToArgb, Pixel(h, h.TL.pBlock, h.TL.TimeToPixel(2.5), y).ToArgb)
             h.Seq.BeatLine_BeatsPerMinute = 0
