@@ -1,6 +1,6 @@
 ''' <summary>
 ''' A panel that the timeline paints itself, double-buffered and repainted when resized. It takes
-''' the focus when the pointer enters it, so that the wheel reaches it.
+''' the focus when the pointer enters it: the wheel goes to the focused control (under Mono too).
 ''' </summary>
 Public Class ctlDrawingPanel
     Inherits Panel

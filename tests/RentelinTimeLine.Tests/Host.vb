@@ -81,6 +81,16 @@ Public Class Host
     End Sub
 
     ''' <summary>
+    ''' Makes every track 100 px high, so that the track view can scroll.
+    ''' </summary>
+    Public Sub TallTracks()
+        For Each t In Seq.GetAllTracks()
+            t.Height = 100
+        Next
+        PaintAll()
+    End Sub
+
+    ''' <summary>
     ''' Holds a modifier key on the X display (xdotool) while the action runs.
     ''' </summary>
     Public Sub WithKey(Key As String, Action As Action)

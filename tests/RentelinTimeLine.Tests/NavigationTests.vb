@@ -49,10 +49,7 @@ Public Class NavigationTests
     <Fact>
     Public Sub WheelScrollsAndZoomsTracks()
         Using h As New Host
-            For Each t In h.Seq.GetAllTracks()
-                t.Height = 100
-            Next
-            h.PaintAll()
+            h.TallTracks()
             Dim Bar = h.TL.VScrollBar1
             Assert.True(Bar.Maximum > 10)
             h.Mouse(h.TL.pTrack, "OnMouseWheel", 10, 10, -120)
@@ -93,10 +90,7 @@ Public Class NavigationTests
     <Fact>
     Public Sub RubberBandAnchorStaysWhileTheViewScrolls()
         Using h As New Host
-            For Each t In h.Seq.GetAllTracks()
-                t.Height = 100
-            Next
-            h.PaintAll()
+            h.TallTracks()
             h.TL.VScrollBar1.Value = 20
             h.TL.SelectionFrame_SetPoint1(New Point(100, 150))
             h.TL.VScrollBar1.Value = 50
