@@ -140,14 +140,13 @@ Public Class ExampleForm
             Dim Selected = TimeLine.GetSelectedBlocks()
             Dim Delta As Double = TimeAt(e.X) - DragStartTime
             TimeLine.SnapPositions.Clear()
-            For Each b In Selected
-                b.StartTime = Math.Max(0, b.Memo_StartTime + Delta)
-            Next
             If TimeLine.SnappingEnabled Then
+                Dim Unsnapped As Double = Delta
                 For Each b In Selected
+                    Dim Start As Double = Math.Max(0, b.Memo_StartTime + Unsnapped)
                     For Each Other In b.ParentTrack.Blocks().Where(Function(o) Not o.Selected)
                         For Each Edge In {Other.StartTime, Other.StartTime + Other.LengthTime}
-                            For Each Own In {b.StartTime, b.StartTime + b.LengthTime}
+                            For Each Own In {Start, Start + b.LengthTime}
                                 If TimeLine.SnapPositions.Count = 0 AndAlso Math.Abs(TimeLine.TimeToPixel(Edge - Own)) <= 6 Then
                                     TimeLine.SnapPositions.Add(Edge)
                                     Delta += Edge - Own
@@ -156,10 +155,10 @@ Public Class ExampleForm
                         Next
                     Next
                 Next
-                For Each b In Selected
-                    b.StartTime = Math.Max(0, b.Memo_StartTime + Delta)
-                Next
             End If
+            For Each b In Selected
+                b.StartTime = Math.Max(0, b.Memo_StartTime + Delta)
+            Next
         End If
         If Framing Or MovingBlocks Then TimeLine.UpdateTimeLine(TimeLineControl.TimeLineViewTypes.BlockView Or TimeLineControl.TimeLineViewTypes.RulerView)
     End Sub
