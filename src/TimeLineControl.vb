@@ -75,6 +75,13 @@ Public Class TimeLineControl
         Sequence = EditSequence
         If Sequence Is Nothing = False Then
             Me.Resolution = Sequence.EditorResolution
+            ' The tracks show the mute, solo and child states they hold at once, before any paint
+            ' or button click.
+            For Each TRK In Sequence.GetAllTracks()
+                TRK.TimeLine = Me
+            Next
+            Sequence.CheckIfTrackIsSolo()
+            Sequence.UpdateButtonIntermediateState()
         End If
         pTrack.AllowDrop = True
         pBlock.AllowDrop = True

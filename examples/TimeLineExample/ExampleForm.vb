@@ -105,6 +105,8 @@ Public Class ExampleForm
             Case Keys.L : TimeLine.JumpToLeftLocator()
             Case Else : Exit Sub
         End Select
+        ' The jumps move the view only; the scroll bar is put where the view now starts.
+        TimeLine.SetHScrollBar(TimeLine.TimeToPixel(TimeLine.LeftTime))
         TimeLine.UpdateTimeLine(TimeLineControl.TimeLineViewTypes.All)
     End Sub
 

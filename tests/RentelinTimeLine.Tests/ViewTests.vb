@@ -39,6 +39,17 @@ Public Class ViewTests
             Assert.True(h.A1.Locked)
             Assert.True(h.A.ChildLocked)
         End Using
+        ' Init applies a solo set before it, also to a track that has not been painted yet.
+        Using h As New Host
+            Dim D As New TestTrack(h.Seq, "D")
+            h.Seq.TracksInHirachy.Add(D)
+            h.A1.Solo = True
+            h.TL.Init(h.Seq)
+            Assert.True(D.TrackIsMuted())
+            Dim Grey = Globals.GDIHelper.GDITools.WhiteScaleColor(SystemColors.ControlLightLight, 0.6, 255)
+            Assert.Equal(Grey, CType(D.brush_blk_bg, SolidBrush).Color)
+            Assert.True(h.A.ChildSolo)
+        End Using
     End Sub
 
     <Fact>
