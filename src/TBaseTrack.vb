@@ -85,6 +85,7 @@ Public MustInherit Class TBaseTrack
             colorForBlocks = SystemColors.ControlLightLight
             Me.blk_hatch_color = SystemColors.ControlDark
         End If
+        If brush_blk_bg IsNot Nothing Then DisposeBrushes()
         CreateBrushes(colorForBlocks)
         ' Must follow CreateBrushes, because a muted track reuses the freshly created fades pen as
         ' its delay pen.
@@ -101,9 +102,9 @@ Public MustInherit Class TBaseTrack
         brush_blk_bg = New SolidBrush(WhiteScaleColor(BaseColor, 0.6, 255))
         brush_blk_bg_sel = New SolidBrush(WhiteScaleColor(BaseColor, 0.7, 255))
         brush_blk_tracking = New SolidBrush(WhiteScaleColor(BaseColor, 0.2, 255))
-        pen_blk_border = New Pen(New SolidBrush(WhiteScaleColor(BaseColor, 0.65, 255)))
-        pen_blk_border_sel = New Pen(New SolidBrush(WhiteScaleColor(BaseColor, 0.8, 255)))
-        pen_blk_border_fades = New Pen(New SolidBrush(WhiteScaleColor(BaseColor, 0.3, 255)))
+        pen_blk_border = New Pen(WhiteScaleColor(BaseColor, 0.65, 255))
+        pen_blk_border_sel = New Pen(WhiteScaleColor(BaseColor, 0.8, 255))
+        pen_blk_border_fades = New Pen(WhiteScaleColor(BaseColor, 0.3, 255))
         brush_blk_fade_bg = New SolidBrush(WhiteScaleColor(BaseColor, 0.4, 255))
         brush_blk_fade_bg_sel = New SolidBrush(WhiteScaleColor(BaseColor, 0.5, 255))
     End Sub
@@ -355,6 +356,7 @@ Public MustInherit Class TBaseTrack
         trackDragDropBrush.Dispose()
         brushBorder.Dispose()
         pen.Dispose()
+        fmtText.Dispose()
     End Sub
     ''' <summary>
     ''' Places each block in _BlockArea at the present TimeLeft and zoom and draws the ones in view. A
@@ -558,6 +560,7 @@ Public MustInherit Class TBaseTrack
             ' Children and blocks are always cloned with False, whatever UniqueClone is.
             Dim nT = CType(Track.Clone(False), TBaseTrack)
             nT.ParentTrack = b
+            nT.ParentTrackGUID = b.GUID
             b._Tracks.Add(nT)
 
         Next

@@ -155,11 +155,12 @@ Public Class TimeLineControl
     End Sub
     ''' <summary>
     ''' Places the end three quarters of the way across the view; length 300 s and width 100 s give
-    ''' TimeLeft 225. Requires a loaded Sequence.
+    ''' TimeLeft 225. A shorter sequence starts the view at 0. Requires a loaded Sequence.
     ''' </summary>
     Public Sub JumpToEnd()
         Sequence._SongPosition = Sequence.SequenceLenght
         Core.TimeLeft = Sequence.SequenceLenght - Core.TimeWidth * 0.75
+        If Core.TimeLeft < 0 Then Core.TimeLeft = 0
         UpdateTimeLine(TimeLineViewTypes.BlockView Or TimeLineViewTypes.RulerView)
     End Sub
 
@@ -235,6 +236,7 @@ Public Class TimeLineControl
             Image_Ruler = New Bitmap(pRuler.Width, pRuler.Height)
             Dim g As Graphics = Graphics.FromImage(Image_Ruler)
             DrawImage_Ruler(g)
+            g.Dispose()
             BlitImage_Ruler(e.Graphics)
         Else
             If BlitImage_Ruler(e.Graphics) = False Then
@@ -506,6 +508,7 @@ Public Class TimeLineControl
             Image_Marker = New Bitmap(pMarker.Width, pMarker.Height)
             Dim g As Graphics = Graphics.FromImage(Image_Marker)
             DrawImage_Marker(g)
+            g.Dispose()
             BlitImage_Marker(e.Graphics)
         Else
             If BlitImage_Marker(e.Graphics) = False Then
@@ -596,6 +599,7 @@ Public Class TimeLineControl
             Image_Track = New Bitmap(pTrack.Width, pTrack.Height)
             Dim g As Graphics = Graphics.FromImage(Image_Track)
             DrawTracks(g)
+            g.Dispose()
             BlitImage_Tracks(e.Graphics)
         Else
             If BlitImage_Tracks(e.Graphics) = False Then
@@ -617,6 +621,7 @@ Public Class TimeLineControl
     Private Sub DrawTracks(ByVal g As Graphics)
         Dim SolidBrush_BackColor As New SolidBrush(Color.FromArgb(25, 25, 25))
         g.FillRectangle(SolidBrush_BackColor, pTrack.DisplayRectangle)
+        SolidBrush_BackColor.Dispose()
 
         Update_Track = False
         Dim ypos As Integer = 0
@@ -953,6 +958,7 @@ Public Class TimeLineControl
             Dim SolidBrush_BackColor As New SolidBrush(Color.FromArgb(25, 25, 25))
 
             g.FillRectangle(SolidBrush_BackColor, e.ClipRectangle)
+            SolidBrush_BackColor.Dispose()
             DrawBlockTimeBars(g)
             DrawBlocks(g)
             ' Must follow DrawBlocks, which sets the _BlockArea each ghost is placed in.
@@ -960,6 +966,7 @@ Public Class TimeLineControl
             DrawSelectionFrame(g)
             DrawSnapLines(g)
             DrawBeatLines(g)
+            g.Dispose()
             BlitImage_Blocks(e.Graphics)
 
         Else
@@ -999,7 +1006,7 @@ Public Class TimeLineControl
         ' long ticks.
         Dim StartTime As Double = Int(Core.TimeLeft / Z) * Z - Z
         Dim EndTime As Double = StartTime + Core.TimeWidth + Z * 2
-        Dim GridPen As New Pen(New SolidBrush(Color.FromArgb(35, 35, 35)))
+        Dim GridPen As New Pen(Color.FromArgb(35, 35, 35))
         For t As Double = StartTime To EndTime Step Z
             Dim st As Single = TimeToPixel(t - Core.TimeLeft)
             g.DrawLine(GridPen, New Point(st, 0), New Point(st, pBlock.Height))
@@ -1073,7 +1080,7 @@ Public Class TimeLineControl
         Track._BlockArea = R
         Dim Visible As Boolean = True
         If pxTop > pBlock.Height Then Visible = False
-        If pxTop + Track.Height < 0 Then Visible = False
+        If pxTop + R.Height < 0 Then Visible = False
 
         If Visible = True Then
             Track.TrackIsMuted()
@@ -1083,12 +1090,14 @@ Public Class TimeLineControl
 
         ' Each selected visible block gets guide lines at its left and right edges through the
         ' full height of the block view.
+        Dim GuidePen As New Pen(Color.FromArgb(0, 40, 60))
         For Each B As TBaseBlock In Track.lstSelectedVisibleBlocks
             Dim xs As Integer = B.DrawingRectangle.Left
             Dim xe As Integer = B.DrawingRectangle.Right
-            g.DrawLine(New Pen(Color.FromArgb(0, 40, 60)), xs, 0, xs, pBlock.Height)
-            g.DrawLine(New Pen(Color.FromArgb(0, 40, 60)), xe, 0, xe, pBlock.Height)
+            g.DrawLine(GuidePen, xs, 0, xs, pBlock.Height)
+            g.DrawLine(GuidePen, xe, 0, xe, pBlock.Height)
         Next
+        GuidePen.Dispose()
 
         pxTop += Track.Height * Core.TrackZoomFactor
 
@@ -1099,14 +1108,16 @@ Public Class TimeLineControl
         End If
 
         ' Separator under the track's own row, drawn after its children.
-        Dim p As New Pen(New SolidBrush(Color.FromArgb(20, 20, 20)), 2)
+        Dim p As New Pen(Color.FromArgb(20, 20, 20), 2)
         g.DrawLine(p, New Point(R.X, R.Bottom), New Point(R.Right, R.Bottom))
+        p.Dispose()
     End Sub
 
     Private Sub DrawSelectionFrame(ByVal g As Graphics)
         If _SelectionFrame.IsEmpty = True Then Exit Sub
         Dim sb As New SolidBrush(Color.FromArgb(150, System.Drawing.SystemColors.Highlight))
         g.FillRectangle(sb, _SelectionFrame)
+        sb.Dispose()
     End Sub
 
 
@@ -1140,6 +1151,8 @@ Public Class TimeLineControl
                 g.DrawLine(pend, xs, 0, xs, pBlock.Height)
             End If
         Next
+        PenDarkGreen.Dispose()
+        pend.Dispose()
     End Sub
 
 
@@ -1725,6 +1738,7 @@ Public Class TimeLineControl
         Dim r As New Rectangle(x, 0, g.VisibleClipBounds.Width - x, g.VisibleClipBounds.Height)
         Dim SolidBrush_BackColor As New SolidBrush(Color.FromArgb(150, 0, 0, 0))
         g.FillRectangle(SolidBrush_BackColor, r)
+        SolidBrush_BackColor.Dispose()
     End Sub
     Private Sub DrawEndOfSequenceMarkerButton(ByVal g As Graphics)
         If Sequence Is Nothing Then Exit Sub
@@ -1732,8 +1746,12 @@ Public Class TimeLineControl
         If x < 0 Then Exit Sub
         If x > g.VisibleClipBounds.Width Then Exit Sub
         Dim d As Integer = 1
-        g.DrawLine(New Pen(Color.FromArgb(0, 80, 155)), New Point(x - 1, d), New Point(x - 1, g.VisibleClipBounds.Height - d))
-        g.DrawLine(New Pen(Color.FromArgb(0, 180, 255)), New Point(x, d), New Point(x, g.VisibleClipBounds.Height - d))
+        Dim PenDark As New Pen(Color.FromArgb(0, 80, 155))
+        Dim PenLight As New Pen(Color.FromArgb(0, 180, 255))
+        g.DrawLine(PenDark, New Point(x - 1, d), New Point(x - 1, g.VisibleClipBounds.Height - d))
+        g.DrawLine(PenLight, New Point(x, d), New Point(x, g.VisibleClipBounds.Height - d))
+        PenDark.Dispose()
+        PenLight.Dispose()
     End Sub
 
 

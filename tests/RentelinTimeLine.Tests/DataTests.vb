@@ -128,7 +128,9 @@ Public Class DataTests
             Copy.TracksInHirachy.Clear()
             Assert.Equal(3, h.Seq.TracksInHirachy.Count)
             Assert.Equal(h.A.GUID, CopyA.GUID)
-            Assert.NotEqual(h.A.GUID, CType(h.A.Clone(True), TBaseTrack).GUID)
+            Dim UniqueA = CType(h.A.Clone(True), TBaseTrack)
+            Assert.NotEqual(h.A.GUID, UniqueA.GUID)
+            Assert.Equal(UniqueA.GUID, UniqueA.ChildTracks(0).ParentTrackGUID)
         End Using
     End Sub
 

@@ -64,6 +64,10 @@ Public Class NavigationTests
             Assert.Equal(0, Bar.Value)
             Wheel(h, "shift", h.TL.pBlock, 10, -120, 40)
             Assert.Equal(4.0F, Core.TrackZoomFactor)
+            ' A zoomed row scrolled partly above the top still shows its blocks.
+            h.A.AddBlock(New TestBlock With {.StartTime = 1, .LengthTime = 10})
+            Bar.Value = 200
+            Assert.Equal(CType(h.A.brush_blk_bg, SolidBrush).Color.ToArgb, Pixel(h, h.TL.pBlock, h.TL.TimeToPixel(5), 50).ToArgb)
             Wheel(h, "shift", h.TL.pBlock, 10, 120, 40)
             Assert.Equal(0.6F, Core.TrackZoomFactor)
         End Using
