@@ -1309,31 +1309,29 @@ Public Class TimeLineControl
             ' mid-view stays at TimeLeft + 50.
             Dim AllTime As Double = Core.TimeWidth
             Dim AllTimeLeft As Double = Core.TimeLeft
-            Dim neueZeitBreit As Double = AllTime
+            Dim OldWidth As Double = AllTime
             If e.Delta > 0 Then
                 AllTime = AllTime - AllTime / 10
             Else
                 AllTime = AllTime + AllTime / 10
             End If
-            Dim DieseZeitBreit As Double = AllTime
-            Dim DieseZeitDiff As Double = DieseZeitBreit - neueZeitBreit
+            Dim WidthChange As Double = AllTime - OldWidth
             ' Below 1 s, the width is held at 1 s and TimeLeft is not shifted.
-            If AllTime < 1 Then AllTime = 1 : DieseZeitDiff = 0 : DieseZeitBreit = AllTime
-            If AllTime > 86400 Then AllTime = 86400 : DieseZeitBreit = AllTime : DieseZeitDiff = DieseZeitBreit - neueZeitBreit
-            Dim DieseZeitDifferneze As Single = 1.0F / pBlock.Width * e.X
+            If AllTime < 1 Then AllTime = 1 : WidthChange = 0
+            If AllTime > 86400 Then AllTime = 86400 : WidthChange = AllTime - OldWidth
+            Dim PointerFraction As Single = 1.0F / pBlock.Width * e.X
 
-            Dim DieseZeitDiffAdd As Double = DieseZeitDiff * DieseZeitDifferneze
-            AllTimeLeft = AllTimeLeft - DieseZeitDiffAdd
+            AllTimeLeft = AllTimeLeft - WidthChange * PointerFraction
             If AllTimeLeft < 0 Then AllTimeLeft = 0
             Core.TimeLeft = AllTimeLeft
-            Core.TimeWidth = DieseZeitBreit
+            Core.TimeWidth = AllTime
 
             UpdateTimeLine(TimeLineViewTypes.BlockView Or TimeLineViewTypes.RulerView)
         Else
-            Dim IOC As Integer = 10
-            If e.Delta > 0 Then IOC *= -1
+            Dim ScrollDY As Integer = 10
+            If e.Delta > 0 Then ScrollDY *= -1
 
-            Dim ScrollWert As Integer = VScrollBar1.Value + IOC
+            Dim ScrollWert As Integer = VScrollBar1.Value + ScrollDY
             If ScrollWert < 0 Then ScrollWert = 0
             If ScrollWert > VScrollBar1.Maximum Then ScrollWert = VScrollBar1.Maximum
             VScrollBar1.Value = ScrollWert
