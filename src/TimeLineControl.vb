@@ -1393,21 +1393,21 @@ Public Class TimeLineControl
         SelFrameTime2 = Core.PixelToTime(MousePoint2.X) + Core.TimeLeft
         SelFrameY2 = MousePoint2.Y
 
-        Dim w1 As Integer = SelFrameY1 - VScrollBar1.Value
-        Dim w2 As Integer = SelFrameY2
-        If w1 > w2 Then
-            w1 = SelFrameY2
-            w2 = SelFrameY1 - VScrollBar1.Value
+        Dim y1 As Integer = SelFrameY1 - VScrollBar1.Value
+        Dim y2 As Integer = SelFrameY2
+        If y1 > y2 Then
+            y1 = SelFrameY2
+            y2 = SelFrameY1 - VScrollBar1.Value
         End If
 
-        Dim n1 As Integer = Core.TimeToPixel(SelFrameTime1 - Core.TimeLeft)
-        Dim n2 As Integer = Core.TimeToPixel(SelFrameTime2 - Core.TimeLeft)
-        If n1 > n2 Then
-            Dim h As Integer = n1
-            n1 = n2
-            n2 = h
+        Dim x1 As Integer = Core.TimeToPixel(SelFrameTime1 - Core.TimeLeft)
+        Dim x2 As Integer = Core.TimeToPixel(SelFrameTime2 - Core.TimeLeft)
+        If x1 > x2 Then
+            Dim Swap As Integer = x1
+            x1 = x2
+            x2 = Swap
         End If
-        _SelectionFrame = New Rectangle(n1, w1, n2 - n1, w2 - w1)
+        _SelectionFrame = New Rectangle(x1, y1, x2 - x1, y2 - y1)
     End Sub
 
     Public Sub SelectionFrame_Reset()
@@ -1601,12 +1601,9 @@ Public Class TimeLineControl
         Dim t1 As Double = Core.PixelToTime(_SelectionFrame.Left) + Core.TimeLeft
         Dim t2 As Double = Core.PixelToTime(_SelectionFrame.Right) + Core.TimeLeft
 
-        Dim SelectTracks As New List(Of TBaseTrack)
         For Each T As TBaseTrack In allVisibleTracks
-            Dim m2 As Integer = T.DrawingRectangle.Y + T.DrawingRectangle.Height / 2
-            If m2 >= _SelectionFrame.Top And m2 <= _SelectionFrame.Bottom Then
-                SelectTracks.Add(T)
-
+            Dim MiddleY As Integer = T.DrawingRectangle.Y + T.DrawingRectangle.Height / 2
+            If MiddleY >= _SelectionFrame.Top And MiddleY <= _SelectionFrame.Bottom Then
                 For Each B As TBaseBlock In T.Blocks
                     UndoRedo.UndoManager.BeforePropertyChange(B, "Selected")
                     If B.StartTime >= t1 And B.StartTime <= t2 Then
