@@ -228,14 +228,13 @@ Public MustInherit Class TBaseTrack
     End Sub
     Public Sub SortBlocks()
         '=> Sort Blocks by Time
-        Dim NewBlockList = (From TBaseBlock In Blocks() Select TBaseBlock Order By TBaseBlock.Selected, TBaseBlock.StartTime)
+        Dim NewBlockList = (From Block In Blocks() Order By Block.Selected, Block.StartTime)
         ' The query is lazy over Blocks(), so it is materialised before the clear. Clearing first
         ' would empty the source.
         Dim blks As New List(Of TBaseBlock)
         blks.AddRange(NewBlockList)
         Blocks.Clear()
         Blocks.AddRange(blks)
-        blks = Nothing
     End Sub
 
     Public Overridable Sub PaintTrack(g As Graphics)
@@ -249,11 +248,10 @@ Public MustInherit Class TBaseTrack
         End If
         brush = New SolidBrush(Me.TrackColor)
 
-        Dim r As New Drawing.Rectangle
         g.FillRectangle(brush_Bg, Me.DrawingRectangle) 'Background
 
         'Draw Track-Marker + Track-Drag-Drop-Grid
-        r = Me.DrawingRectangle
+        Dim r As Rectangle = Me.DrawingRectangle
         Dim w As Integer = 12
 
         Dim rcHandle As New Drawing.Rectangle(r.X, r.Y, w, r.Height)
@@ -379,9 +377,9 @@ Public MustInherit Class TBaseTrack
 
     End Sub
     Public Overridable Sub OnMouseLeave(Sender As Object, e As EventArgs)
-        For Each ToolTTip In TrackButtons
+        For Each Button In TrackButtons
 
-            ToolTTip.MouseLeave(e)
+            Button.MouseLeave(e)
 
         Next
     End Sub
@@ -551,28 +549,28 @@ Public MustInherit Class TBaseTrack
     End Sub
     Public Overrides Function Clone(UniqueClone As Boolean) As Object
 
-        Dim b As TBaseTrack = MyBase.Clone(UniqueClone) 'creates a clone of the Track without ChildTracks and Blocks
+        Dim Ret As TBaseTrack = MyBase.Clone(UniqueClone) 'creates a clone of the Track without ChildTracks and Blocks
         ' Fresh lists are assigned, so adding children to the clone goes to its own lists.
-        b._Tracks = New List(Of TBaseTrack)
-        b._Blocks = New List(Of TBaseBlock)
+        Ret._Tracks = New List(Of TBaseTrack)
+        Ret._Blocks = New List(Of TBaseBlock)
 
         For Each Track In _Tracks
             ' Children and blocks are always cloned with False, whatever UniqueClone is.
             Dim nT = CType(Track.Clone(False), TBaseTrack)
-            nT.ParentTrack = b
-            nT.ParentTrackGUID = b.GUID
-            b._Tracks.Add(nT)
+            nT.ParentTrack = Ret
+            nT.ParentTrackGUID = Ret.GUID
+            Ret._Tracks.Add(nT)
 
         Next
 
 
         For Each Block In _Blocks
             Dim n = CType(Block.Clone(False), TBaseBlock)
-            n.ParentTrack = b
-            b._Blocks.Add(n)
+            n.ParentTrack = Ret
+            Ret._Blocks.Add(n)
         Next
 
-        Return b
+        Return Ret
 
     End Function
 
