@@ -232,11 +232,11 @@ End Class
       Dim Time As Double = Me.MarkerTime
       ' Quantized to the timeline resolution, then made relative to the visible left edge; a
       ' marker left of the view gets a negative X.
-      Time = Rentelin.TimeLine.Core.GetQuantizeTime(Rentelin.TimeLine.Core.TimeLine.Resolution, Time) - Rentelin.TimeLine.Core.TimeLeft
-      Dim XPos As Integer = Rentelin.TimeLine.Core.TimeToPixel(Time)
+      Time = Core.GetQuantizeTime(Core.TimeLine.Resolution, Time) - Core.TimeLeft
+      Dim XPos As Integer = Core.TimeToPixel(Time)
       ' Nothing is drawn here; only the 30 pixel wide rectangle spanning the marker panel height
       ' is recorded.
-      Me.DrawingRectangle = New Rectangle(XPos, 0, 30, Rentelin.TimeLine.Core.TimeLine.pMarker.Height)
+      Me.DrawingRectangle = New Rectangle(XPos, 0, 30, Core.TimeLine.pMarker.Height)
     End Sub
 
     Public Overrides Sub ToXML(ByVal n As System.Xml.XmlNode)
