@@ -545,10 +545,10 @@ Public Class TimeLineControl
                 Dim s As String = TimeToTimeCodeString(Marker.MarkerTime)
                 Dim ss As SizeF = g.MeasureString(s, Font)
                 If xs + Marker.DrawingRectangle.Width + 15 + ss.Width < pBlock.Width Then
-                    g.DrawString(TimeToTimeCodeString(Marker.MarkerTime), Font, SystemBrushes.Info, xs + Marker.DrawingRectangle.Width + 15, 2)
+                    g.DrawString(s, Font, SystemBrushes.Info, xs + Marker.DrawingRectangle.Width + 15, 2)
                 Else
                     If xs > 0 Then
-                        g.DrawString(TimeToTimeCodeString(Marker.MarkerTime), Font, SystemBrushes.Info, xs - ss.Width - 15, 2)
+                        g.DrawString(s, Font, SystemBrushes.Info, xs - ss.Width - 15, 2)
                     End If
                 End If
             End If
@@ -977,7 +977,7 @@ Public Class TimeLineControl
         End If
     End Sub
 
-    Private Function BlitImage_Blocks(ByVal g As Graphics)
+    Private Function BlitImage_Blocks(ByVal g As Graphics) As Boolean
         If Image_Block Is Nothing = True Then Return False
         g.DrawImageUnscaled(Image_Block, 0, 0)
         DrawSongPointerBlocks(g)
@@ -989,11 +989,11 @@ Public Class TimeLineControl
         sf.Alignment = StringAlignment.Center
         Dim rc As New Rectangle(0, 0, pBlock.Width, pBlock.Height)
 
-        Dim SolidBrush_BackColor As New SolidBrush(Color.FromArgb(50, 50, 50))
+        Dim TextBrush As New SolidBrush(Color.FromArgb(50, 50, 50))
         e.Graphics.DrawString("To open a sequence:" & vbNewLine _
                               & "- double click on a show item within the repository." & vbNewLine _
                               & "- drag & drop a show item from the repository in the top line.", _
-                              Globals.Fonts.BigFont, SolidBrush_BackColor, rc, sf)
+                              Globals.Fonts.BigFont, TextBrush, rc, sf)
 
 
     End Sub
@@ -1083,7 +1083,6 @@ Public Class TimeLineControl
         If pxTop + R.Height < 0 Then Visible = False
 
         If Visible = True Then
-            Track.TrackIsMuted()
             Track.PaintBlocks(g)
 
         End If
