@@ -917,7 +917,6 @@ Public Class TimeLineControl
     Private Image_Block As Image
 
 
-    Dim lstSelectedBlocks As New List(Of TBaseBlock)
     ''' <summary>
     ''' Painted as ghosts in their ParentTrack's block area on every block paint.
     ''' </summary>
@@ -1227,8 +1226,6 @@ Public Class TimeLineControl
         End If
 
         RaiseEvent OnBlockView_MouseUp(sender, e)
-
-        lstSelectedBlocks = GetSelectedBlocks()
 
         Quantize()
         SortBlocks()
