@@ -18,7 +18,7 @@ Public Module Core
     End Function
 
     ''' <summary>
-    ''' t rounded to a multiple of 1/Resolution s, as TimeLineControl.Quantize rounds.
+    ''' t rounded to a multiple of 1/Resolution s; TimeLineControl.Quantize rounds the blocks with it.
     ''' </summary>
     Public Function GetQuantizeTime(Resolution As Globals.TimeCodeResolution, t As Double) As Double
         Return Math.Round(t * Resolution) / Resolution

@@ -1657,9 +1657,9 @@ Public Class TimeLineControl
     ''' </summary>
     Private Sub Quantize()
         For Each B As TBaseBlock In GetAllBlocks()
-            B.StartTime = Math.Round(B.StartTime * _Resolution) / _Resolution
+            B.StartTime = Core.GetQuantizeTime(_Resolution, B.StartTime)
             B.Memo_StartTime = B.StartTime
-            B.LengthTime = Math.Round(B.LengthTime * _Resolution) / _Resolution
+            B.LengthTime = Core.GetQuantizeTime(_Resolution, B.LengthTime)
         Next
     End Sub
 
